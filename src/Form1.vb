@@ -121,9 +121,9 @@ Partial Public Class Form1
                     FileGet(ofp, TheFile.OrigEntStartOffset, 5)
                     FileGet(ofp, TheFile.OrigEntLength, 9)
                     TheFile.IsEntLumpAtEnd = True
-                    ' Entry 0 is the entity block itself. If any of the 16 eight-byte directory
+                    ' Entry 0 is the entity block itself. If any of the 15 eight-byte directory
                     ' entries starts past it, the block is not last and may not grow in place.
-                    For TestLoop = 0 To 15
+                    For TestLoop = 0 To 14
                         FileGet(ofp, TestUpionVar, 5 + TestLoop * 8)
                         If TestUpionVar > TheFile.OrigEntStartOffset Then
                             TheFile.IsEntLumpAtEnd = False

@@ -150,6 +150,21 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Public Sub LastBlockGrowsInPlace()
+        Dim path = MakeMap(False, entLast:=True)
+        Dim original = File.ReadAllBytes(path)
+        Dim form = Open(path)
+        Text(form).Text = Text(form).Text & vbCrLf & "{" & vbCrLf & """classname"" ""light""" & vbCrLf & "}"
+        Dim grown = path & ".grown"
+        Assert.Equal(0L, Run(form, "SaveFileNew", grown))
+        Dim saved = File.ReadAllBytes(grown)
+        Dim growth = Len(vbLf & "{" & vbLf & """classname"" ""light""" & vbLf & "}")
+        Assert.Equal(Entry(original, 4), Entry(saved, 4))
+        Assert.Equal(Entry(original, 8) + growth, Entry(saved, 8))
+        Assert.Equal(original.Length + growth, saved.Length)
+    End Sub
+
+    <Fact>
     Public Sub FindNextSelectsNextMatchAndWraps()
         Dim form = Open(MakeMap(False))
         SetField(form, "SearchString", "classname")
