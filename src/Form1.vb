@@ -51,23 +51,23 @@ Partial Public Class Form1
             Exit Sub
         End If
         Dim ct As String = TextBox1.Text
-        Dim CA() As String = Split(ct, vbCrLf)
+        Dim CA() As String = Split(ct, vbLf)
         Dim LC As Long
         Dim CharsS As Long
         TheFile.EntsTot = New Collection
         TheFile.EntsTotN = New Collection
-        ' CharsS is the 1-based start of each line, adding 2 for the CRLF removed by Split.
+        ' CharsS is the 1-based start of each line, adding 1 for the LF removed by Split (a CR stays in the line).
         ' Example: lines "{" and a classname line start at 1 and 4.
         CharsS = 1
         For LC = 0 To CA.GetUpperBound(0)
             ' Only lines beginning at column 1 with the exact prefix are listed, so indented keys
             ' are skipped.
             If Mid(CA(LC), 1, Len(CNstr)) = CNstr Then
-                ' The name is everything after the first space, with quotes stripped.
-                TheFile.EntsTot.Add(Replace(Split(CA(LC), " ", 2)(1), """", ""))
+                ' The name is everything after the first space, with quotes and a line's CR stripped.
+                TheFile.EntsTot.Add(Replace(Replace(Split(CA(LC), " ", 2)(1), """", ""), vbCr, ""))
                 TheFile.EntsTotN.Add(CharsS)
             End If
-            CharsS = CharsS + Len(CA(LC)) + 2
+            CharsS = CharsS + Len(CA(LC)) + 1
         Next
         ListBox1.Items.Clear()
         For LC = 1 To TheFile.EntsTot.Count

@@ -106,6 +106,16 @@ Public Class Form1Tests
         Assert.Equal({"world", "info_player_start", "light"}, List(form))
     End Sub
 
+    <Fact>
+    Public Sub LinesEndedByLfAloneAreListedAndPicked()
+        Dim form = Open(MakeMap(False))
+        Text(form).Text = Text(form).Text & vbCrLf & "{" & vbLf & """classname"" ""monster_x""" & vbLf & "}"
+        Run(form, "TextBox1_LostFocus", Text(form), EventArgs.Empty)
+        Assert.Equal({"worldspawn", "info_player_start", "monster_x"}, List(form))
+        CType(form.Controls("ListBox1"), ListBox).SelectedIndex = 2
+        Assert.Equal("""classname"" ""monster_x""", Text(form).SelectedText)
+    End Sub
+
     <Theory>
     <InlineData(False)>
     <InlineData(True)>
