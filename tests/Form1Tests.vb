@@ -9,6 +9,8 @@ Public Class Form1Tests
     Private Const EntText As String = "{" & vbLf & """classname"" ""worldspawn""" & vbLf & "}" & vbLf &
         "{" & vbLf & """origin"" ""0 0 0""" & vbLf & """classname"" ""info_player_start""" & vbLf & "}"
     Private Const Ents As String = EntText & vbLf & Chr(0)
+    ' An entity added in the text box.
+    Private Const Light As String = vbCrLf & "{" & vbCrLf & """classname"" ""light""" & vbCrLf & "}"
     Private Shared ReadOnly Binary As Byte() = Enumerable.Range(0, 256).Select(Function(i) CByte(i)).ToArray()
 
     ' A version-30 map is the version and 15 entries (offset, length); a VBSP map is "VBSP", a
@@ -101,7 +103,7 @@ Public Class Form1Tests
     <Fact>
     Public Sub LosingFocusRebuildsTheList()
         Dim form = Open(MakeMap(False))
-        Text(form).Text = Replace(Text(form).Text, "worldspawn", "world") & vbCrLf & "{" & vbCrLf & """classname"" ""light""" & vbCrLf & "}"
+        Text(form).Text = Replace(Text(form).Text, "worldspawn", "world") & Light
         Run(form, "TextBox1_LostFocus", Text(form), EventArgs.Empty)
         Assert.Equal({"world", "info_player_start", "light"}, List(form))
     End Sub
@@ -164,11 +166,11 @@ Public Class Form1Tests
         Dim path = MakeMap(False, entLast:=True)
         Dim original = File.ReadAllBytes(path)
         Dim form = Open(path)
-        Text(form).Text = Text(form).Text & vbCrLf & "{" & vbCrLf & """classname"" ""light""" & vbCrLf & "}"
+        Text(form).Text = Text(form).Text & Light
         Dim grown = path & ".grown"
         Assert.Equal(0L, Run(form, "SaveFileNew", grown))
         Dim saved = File.ReadAllBytes(grown)
-        Dim growth = Len(vbLf & "{" & vbLf & """classname"" ""light""" & vbLf & "}")
+        Dim growth = Len(Replace(Light, vbCrLf, vbLf))
         Assert.Equal(Entry(original, 4), Entry(saved, 4))
         Assert.Equal(Entry(original, 8) + growth, Entry(saved, 8))
         Assert.Equal(original.Length + growth, saved.Length)
