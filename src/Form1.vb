@@ -86,6 +86,8 @@ Partial Public Class Form1
         Dim TestLoop As Object
         Dim TestUpionVar As Integer
         Dim AOUpionVar As Object
+        ' The open map's state, put back if the new file can't be opened.
+        Dim OldFile As BSPFile = TheFile
         TheFile = New BSPFile
         TheFile.FileName = TheFileName
         Try
@@ -97,6 +99,7 @@ Partial Public Class Form1
             FileGet(ofp, TheFile.FileData, 1)
             FileClose(ofp)
         Catch
+            TheFile = OldFile
             OpenFileNew = 2
             Exit Function
         End Try
@@ -107,6 +110,7 @@ Partial Public Class Form1
             Case HL2Header
                 TheFile.FileType = 19
             Case Else
+                TheFile = OldFile
                 OpenFileNew = 1
                 Exit Function
         End Select
@@ -147,6 +151,8 @@ Partial Public Class Form1
                     TheFile.EntData = Replace(Replace(TheFile.EntData, vbCrLf, vbLf), vbLf, vbCrLf)
                     FileClose(ofp)
                 Catch
+                    FileClose(ofp)
+                    TheFile = OldFile
                     OpenFileNew = 2
                     Exit Function
                 End Try
@@ -178,6 +184,8 @@ Partial Public Class Form1
                     TheFile.EntData = Replace(Replace(TheFile.EntData, vbCrLf, vbLf), vbLf, vbCrLf)
                     FileClose(ofp)
                 Catch
+                    FileClose(ofp)
+                    TheFile = OldFile
                     OpenFileNew = 2
                     Exit Function
                 End Try
@@ -250,6 +258,11 @@ Partial Public Class Form1
             Call OpenFileNew()
             ofd.FileName = TheFile.FileName
         Catch ex As Exception
+            ' Closing flushes again, and after a failed write that throws too.
+            Try
+                FileClose(ofp)
+            Catch
+            End Try
             MsgBox("ERROR:" + vbCrLf + ex.ToString(), MsgBoxStyle.OKOnly, FormTitle)
             SaveFileNew = 2
             Exit Function
@@ -293,7 +306,7 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub WantToSave()
         'asks to save changes
-        'sets PressedCancel if the user cancels
+        'sets PressedCancel if the user cancels or the save fails
         Dim msgret As MsgBoxResult
         Dim SFNIO As Long
         If IsOpen = False Then
@@ -315,6 +328,7 @@ Partial Public Class Form1
                         MsgBox("No File Open", MsgBoxStyle.OKOnly, FormTitle)
                     Case 2
                         MsgBox("Could not save file.", MsgBoxStyle.OKOnly, FormTitle)
+                        PressedCancel = True
                 End Select
             Case MsgBoxResult.No
             Case MsgBoxResult.Cancel

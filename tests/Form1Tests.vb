@@ -44,18 +44,11 @@ Public Class Form1Tests
     End Sub
 
     ' As the program does it: InitVars on load, then OpenFileNew on the chosen name.
-    Private Shared Function Open(path As String, ByRef result As Long) As Form1
+    Private Shared Function Open(path As String) As Form1
         Dim form As New Form1
         Run(form, "InitVars")
         SetField(form, "TheFileName", path)
-        result = Run(form, "OpenFileNew")
-        Return form
-    End Function
-
-    Private Shared Function Open(path As String) As Form1
-        Dim result As Long
-        Dim form = Open(path, result)
-        Assert.Equal(0L, result)
+        Assert.Equal(0L, Run(form, "OpenFileNew"))
         Return form
     End Function
 
@@ -83,14 +76,18 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub OpenRefusesOtherHeaderAndMissingFile()
-        Dim result As Long
+    Public Sub OpenRefusesMissingFileAndOtherHeaderAndKeepsTheOpenMap()
+        Dim map = MakeMap(False)
+        Dim form = Open(map)
         Dim path = IO.Path.GetTempFileName()
         File.WriteAllBytes(path, Encoding.ASCII.GetBytes("IBSP" & New String("x"c, 200)))
-        Open(path, result)
-        Assert.Equal(1L, result)
-        Open(path & ".none", result)
-        Assert.Equal(2L, result)
+        SetField(form, "TheFileName", path & ".none")
+        Assert.Equal(2L, Run(form, "OpenFileNew"))
+        SetField(form, "TheFileName", path)
+        Assert.Equal(1L, Run(form, "OpenFileNew"))
+        ' The map still open saves as it was, not as the refused file.
+        Assert.Equal(0L, Run(form, "SaveFileNew", path & ".saved"))
+        Assert.Equal(File.ReadAllBytes(map), File.ReadAllBytes(path & ".saved"))
     End Sub
 
     <Fact>
