@@ -84,8 +84,7 @@ Partial Public Class Form1
         'returns 2 if error opening file
         Dim ofp As Integer
         Dim TestLoop As Object
-        Dim TestUpionVar As Integer
-        Dim AOUpionVar As Object
+        Dim TempInt As Integer
         ' The open map's state, put back if the new file can't be opened.
         Dim OldFile As BSPFile = TheFile
         TheFile = New BSPFile
@@ -128,8 +127,8 @@ Partial Public Class Form1
                     ' Entry 0 is the entity block itself. If any of the 15 eight-byte directory
                     ' entries starts past it, the block is not last and may not grow in place.
                     For TestLoop = 0 To 14
-                        FileGet(ofp, TestUpionVar, 5 + TestLoop * 8)
-                        If TestUpionVar > TheFile.OrigEntStartOffset Then
+                        FileGet(ofp, TempInt, 5 + TestLoop * 8)
+                        If TempInt > TheFile.OrigEntStartOffset Then
                             TheFile.IsEntLumpAtEnd = False
                             Exit For
                         End If
@@ -139,10 +138,10 @@ Partial Public Class Form1
                     ' Bytes after the last "}" are kept aside and written back after the edited
                     ' text. Example: 100 chars with the last "}" at 98 gives 2 trailing chars and
                     ' 98 chars of entity text.
-                    TestUpionVar = InStrRev(TheFile.EntData, "}")
-                    If TestUpionVar < Len(TheFile.EntData) Then
-                        TheFile.AfterEntData = Mid(TheFile.EntData, TestUpionVar + 1, Len(TheFile.EntData) - TestUpionVar)
-                        TheFile.EntData = Mid(TheFile.EntData, 1, TestUpionVar)
+                    TempInt = InStrRev(TheFile.EntData, "}")
+                    If TempInt < Len(TheFile.EntData) Then
+                        TheFile.AfterEntData = Mid(TheFile.EntData, TempInt + 1, Len(TheFile.EntData) - TempInt)
+                        TheFile.EntData = Mid(TheFile.EntData, 1, TempInt)
                     Else
                         TheFile.AfterEntData = ""
                     End If
@@ -166,18 +165,18 @@ Partial Public Class Form1
                     TheFile.IsEntLumpAtEnd = True
                     ' Same test for this layout, over 51 sixteen-byte entries.
                     For TestLoop = 0 To 50
-                        FileGet(ofp, TestUpionVar, 9 + TestLoop * 16)
-                        If TestUpionVar > TheFile.OrigEntStartOffset Then
+                        FileGet(ofp, TempInt, 9 + TestLoop * 16)
+                        If TempInt > TheFile.OrigEntStartOffset Then
                             TheFile.IsEntLumpAtEnd = False
                             Exit For
                         End If
                     Next
                     TheFile.EntData = New String(" ", TheFile.OrigEntLength)
                     FileGet(ofp, TheFile.EntData, TheFile.OrigEntStartOffset + 1)
-                    TestUpionVar = InStrRev(TheFile.EntData, "}")
-                    If TestUpionVar < Len(TheFile.EntData) Then
-                        TheFile.AfterEntData = Mid(TheFile.EntData, TestUpionVar + 1, Len(TheFile.EntData) - TestUpionVar)
-                        TheFile.EntData = Mid(TheFile.EntData, 1, TestUpionVar)
+                    TempInt = InStrRev(TheFile.EntData, "}")
+                    If TempInt < Len(TheFile.EntData) Then
+                        TheFile.AfterEntData = Mid(TheFile.EntData, TempInt + 1, Len(TheFile.EntData) - TempInt)
+                        TheFile.EntData = Mid(TheFile.EntData, 1, TempInt)
                     Else
                         TheFile.AfterEntData = ""
                     End If
