@@ -204,7 +204,6 @@ Partial Public Class Form1
         'returns 1 if file not open
         'returns 2 if error saving file
         Dim ofp As Integer
-        Dim AOUpionVar As Integer
         If IsOpen = False Then
             SaveFileNew = 1
             Exit Function
@@ -229,23 +228,19 @@ Partial Public Class Form1
                     ' end, the directory offset is pointed there, and the old bytes stay in place.
                     If TheFile.IsEntLumpAtEnd Or (Len(TheFile.EntData) + Len(TheFile.AfterEntData)) <= TheFile.OrigEntLength Then
                         FilePut(ofp, TheFile.EntData & TheFile.AfterEntData, TheFile.OrigEntStartOffset + 1)
-                        AOUpionVar = Len(TheFile.EntData) + Len(TheFile.AfterEntData)
-                        FilePut(ofp, AOUpionVar, 9)
+                        FilePut(ofp, Len(TheFile.EntData) + Len(TheFile.AfterEntData), 9)
                     Else
                         FilePut(ofp, TheFile.OrigFileSize, 5)
-                        AOUpionVar = Len(TheFile.EntData) + Len(TheFile.AfterEntData)
-                        FilePut(ofp, AOUpionVar, 9)
+                        FilePut(ofp, Len(TheFile.EntData) + Len(TheFile.AfterEntData), 9)
                         FilePut(ofp, TheFile.EntData & TheFile.AfterEntData, TheFile.OrigFileSize + 1)
                     End If
                 Case 19
                     If TheFile.IsEntLumpAtEnd Or (Len(TheFile.EntData) + Len(TheFile.AfterEntData)) <= TheFile.OrigEntLength Then
                         FilePut(ofp, TheFile.EntData & TheFile.AfterEntData, TheFile.OrigEntStartOffset + 1)
-                        AOUpionVar = Len(TheFile.EntData) + Len(TheFile.AfterEntData)
-                        FilePut(ofp, AOUpionVar, 13)
+                        FilePut(ofp, Len(TheFile.EntData) + Len(TheFile.AfterEntData), 13)
                     Else
                         FilePut(ofp, TheFile.OrigFileSize, 9)
-                        AOUpionVar = Len(TheFile.EntData) + Len(TheFile.AfterEntData)
-                        FilePut(ofp, AOUpionVar, 13)
+                        FilePut(ofp, Len(TheFile.EntData) + Len(TheFile.AfterEntData), 13)
                         FilePut(ofp, TheFile.EntData & TheFile.AfterEntData, TheFile.OrigFileSize + 1)
                     End If
             End Select
