@@ -83,7 +83,7 @@ Partial Public Class Form1
         'returns 1 if invalid file type
         'returns 2 if error opening file
         Dim ofp As Integer
-        Dim TestLoop As Object
+        Dim TestLoop As Integer
         Dim TempInt As Integer
         ' The open map's state, put back if the new file can't be opened.
         Dim OldFile As BSPFile = TheFile
