@@ -309,8 +309,7 @@ Partial Public Class Form1
         msgret = MsgBox("Do you want to save the file " & (New System.IO.FileInfo(TheFile.FileName).Name) & "?", MsgBoxStyle.YesNoCancel, FormTitle)
         Select Case msgret
             Case MsgBoxResult.Yes
-                ' A dialog result of 2 is Cancel.
-                If sfd.ShowDialog = 2 Then
+                If sfd.ShowDialog = DialogResult.Cancel Then
                     PressedCancel = True
                     Exit Sub
                 End If
@@ -334,7 +333,7 @@ Partial Public Class Form1
         Dim OFIO As Long
         ' The new file is picked before the current one is offered for saving, so cancelling the
         ' dialog changes nothing.
-        If ofd.ShowDialog = 2 Then
+        If ofd.ShowDialog = DialogResult.Cancel Then
             Exit Sub
         End If
         ' Reset because WantToSave never clears it.
@@ -359,7 +358,7 @@ Partial Public Class Form1
             MsgBox("No File Open", MsgBoxStyle.OKOnly, FormTitle)
             Exit Sub
         End If
-        If sfd.ShowDialog = 2 Then
+        If sfd.ShowDialog = DialogResult.Cancel Then
             Exit Sub
         End If
         SFNIO = SaveFileNew(sfd.FileName)
