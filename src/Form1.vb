@@ -190,7 +190,7 @@ Partial Public Class Form1
                 End Try
         End Select
         TextBox1.Text = TheFile.EntData
-        Me.Text = "EntEd v1.0 - " & New System.IO.FileInfo(TheFile.FileName).Name
+        Me.Text = FormTitle & " - " & New System.IO.FileInfo(TheFile.FileName).Name
         IsOpen = True
         sfd.FileName = TheFile.FileName
         Call SepEnt()
